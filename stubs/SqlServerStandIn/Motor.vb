@@ -336,7 +336,7 @@ Public Class Lote
             For Each c In lista
                 Dim clave As New Text.StringBuilder
                 For Each g In q.GroupByClause.GroupingSpecifications
-                    clave.Append(Clave(Valor(g.Expression, c))).Append(ChrW(1))
+                    clave.Append(ClaveDe(Valor(g.Expression, c))).Append(ChrW(1))
                 Next
                 Dim grupo As Contexto = Nothing
                 If Not grupos.TryGetValue(clave.ToString, grupo) Then
@@ -591,7 +591,7 @@ Public Class Lote
         Return Comparar(a, b).Value
     End Function
 
-    Private Shared Function Clave(ByVal v As Object) As String
+    Private Shared Function ClaveDe(ByVal v As Object) As String
         If v Is Nothing Then Return "N"
         If TypeOf v Is Decimal Then Return "n" & CDec(v).ToString("G29", Inv)
         If TypeOf v Is Date Then Return "d" & CDate(v).Ticks

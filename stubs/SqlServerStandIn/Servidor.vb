@@ -293,7 +293,8 @@ Class Sesion
             SyncLock Motor
                 resultados = Motor.Ejecutar(sql, parametros, transaccion)
             End SyncLock
-        Catch ex As ErrorSql
+        Catch ex As Exception
+            Console.Error.WriteLine("error: " & ex.Message)
             Return Fallo(ex.Message, If(rpc, &HFE, &HFD))
         End Try
         For Each r In resultados
