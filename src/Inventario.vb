@@ -105,62 +105,7 @@ Public Class Inventario
             dr.Close()
             Dim n As Long
 
-            sql = ""
-            For n = 0 To detalles.Rows.Count - 1
-                ' Quantities and costs arrive with '.' for thousands and ',' for decimals, and
-                ' are turned into SQL Server's form: '1.234,50' becomes '1234.50'. The order
-                ' of the two Replace calls matters; swapped, '1.234,50' would become '123450'.
-                ' A value already written as 12.5 becomes 125.
-                cantidad = detalles.Rows(n).Item("Cantidad")
-                cantidad = cantidad.Replace(".", "")
-                cantidad = cantidad.Replace(",", ".")
-                costopromedio = detalles.Rows(n).Item("CostoPromedio")
-                costopromedio = costopromedio.Replace(".", "")
-                costopromedio = costopromedio.Replace(",", ".")
-                costo = detalles.Rows(n).Item("UltimoCosto")
-                costo = costo.Replace(".", "")
-                costo = costo.Replace(",", ".")
-
-                ' Only a result of exactly 1 takes the lot and expiry branch. Every other
-                ' value writes the line without LOTE and FECHAVCTO.
-                Dim venc As Long = funcion.Validar_Tabla("MANEJAVENC", "PRODUCTOS", "codproducto", detalles.Rows(n).Item("Codproducto"), codigo_empresa & " AND PRODUCTOACTIVO = 1")
-                cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(n).Item("CodProducto"))
-                cmd.Parameters.AddWithValue("@CANTIDAD", cantidad)
-                cmd.Parameters.AddWithValue("@COSTOPP", costopromedio)
-                cmd.Parameters.AddWithValue("@COSTOULTIMO", costo)
-                If venc = 1 Then 'si no lleva fecha de vencimiento no viene nada
-                    Dim fecha As String = detalles.Rows(n).Item("vencimiento")
-
-                    Dim v_ano, v_dia, v_mes As String
-                    ' The expiry date is stored as the last day of its month: any day of a
-                    ' February in a leap year becomes 29/02. DaysInMonth always gives 28 to
-                    ' 31, so the day needs no padding. CDate parses the text with the current
-                    ' culture.
-                    v_mes = CDate(fecha).Month.ToString.PadLeft(2, "0"c)
-                    v_ano = CDate(fecha).Year
-                    v_dia = Date.DaysInMonth(v_ano, v_mes)
-                    ' The literal is built day first, and SQL Server reads it by the session
-                    ' date format, so it lands on the right date only when that format is
-                    ' day-month-year.
-                    Dim fecha_vencimiento As String = v_dia & "/" & v_mes & "/" & v_ano
-                    ' ToString turns DBNull into an empty string, so a missing lot is stored
-                    ' as '' rather than NULL.
-                    cmd.Parameters.AddWithValue("@LOTE", detalles.Rows(n).Item("lote").ToString)
-                    sql = "INSERT INTO INVENTARIODETALLE(CODPRODUCTO, CODINVENTARIO, CANTIDAD, " & _
-                    "COSTOPP, COSTOULTIMO, FECGRA, LOTE, FECHAVCTO) " & _
-                    "VALUES (@CODPRODUCTO, " & codigo_de_Inventario & ", @CANTIDAD," & _
-                    "@COSTOPP,@COSTOULTIMO,GETDATE(), @LOTE,'" & fecha_vencimiento & "') "
-                Else
-                    sql = "INSERT INTO INVENTARIODETALLE(CODPRODUCTO, CODINVENTARIO, CANTIDAD, " & _
-                   "COSTOPP, COSTOULTIMO, FECGRA) " & _
-                   "VALUES (@CODPRODUCTO, " & codigo_de_Inventario & ", @CANTIDAD," & _
-                   "@COSTOPP,@COSTOULTIMO,GETDATE()) "
-                End If
-
-                cmd.CommandText = sql
-                cmd.ExecuteNonQuery()
-            Next n
+            InsertarLineas(codigo_de_Inventario, detalles, codigo_empresa)
 
             ' Per handset serial: reuse the stock row with the same ESN and product, taking
             ' the highest CODEQUIPO if there are several, and point it at this count.
@@ -291,6 +236,70 @@ Public Class Inventario
     End Function
 
     ''' <summary>
+    ''' Writes the product lines of a count through cmd, inside the caller's transaction; Insertar
+    ''' and Modificar share it.
+    ''' </summary>
+    Private Sub InsertarLineas(ByVal codigo_de_Inventario As Long, ByVal detalles As DataTable, ByVal codigo_empresa As Long)
+        Dim n As Long
+        sql = ""
+        For n = 0 To detalles.Rows.Count - 1
+            ' Quantities and costs arrive with '.' for thousands and ',' for decimals, and
+            ' are turned into SQL Server's form: '1.234,50' becomes '1234.50'. The order
+            ' of the two Replace calls matters; swapped, '1.234,50' would become '123450'.
+            ' A value already written as 12.5 becomes 125.
+            cantidad = detalles.Rows(n).Item("Cantidad")
+            cantidad = cantidad.Replace(".", "")
+            cantidad = cantidad.Replace(",", ".")
+            costopromedio = detalles.Rows(n).Item("CostoPromedio")
+            costopromedio = costopromedio.Replace(".", "")
+            costopromedio = costopromedio.Replace(",", ".")
+            costo = detalles.Rows(n).Item("UltimoCosto")
+            costo = costo.Replace(".", "")
+            costo = costo.Replace(",", ".")
+
+            ' Only a result of exactly 1 takes the lot and expiry branch. Every other
+            ' value writes the line without LOTE and FECHAVCTO.
+            Dim venc As Long = funcion.Validar_Tabla("MANEJAVENC", "PRODUCTOS", "codproducto", detalles.Rows(n).Item("Codproducto"), codigo_empresa & " AND PRODUCTOACTIVO = 1")
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@CODPRODUCTO", detalles.Rows(n).Item("CodProducto"))
+            cmd.Parameters.AddWithValue("@CANTIDAD", cantidad)
+            cmd.Parameters.AddWithValue("@COSTOPP", costopromedio)
+            cmd.Parameters.AddWithValue("@COSTOULTIMO", costo)
+            If venc = 1 Then 'si no lleva fecha de vencimiento no viene nada
+                Dim fecha As String = detalles.Rows(n).Item("vencimiento")
+
+                Dim v_ano, v_dia, v_mes As String
+                ' The expiry date is stored as the last day of its month: any day of a
+                ' February in a leap year becomes 29/02. DaysInMonth always gives 28 to
+                ' 31, so the day needs no padding. CDate parses the text with the current
+                ' culture.
+                v_mes = CDate(fecha).Month.ToString.PadLeft(2, "0"c)
+                v_ano = CDate(fecha).Year
+                v_dia = Date.DaysInMonth(v_ano, v_mes)
+                ' The literal is built day first, and SQL Server reads it by the session
+                ' date format, so it lands on the right date only when that format is
+                ' day-month-year.
+                Dim fecha_vencimiento As String = v_dia & "/" & v_mes & "/" & v_ano
+                ' ToString turns DBNull into an empty string, so a missing lot is stored
+                ' as '' rather than NULL.
+                cmd.Parameters.AddWithValue("@LOTE", detalles.Rows(n).Item("lote").ToString)
+                sql = "INSERT INTO INVENTARIODETALLE(CODPRODUCTO, CODINVENTARIO, CANTIDAD, " & _
+                "COSTOPP, COSTOULTIMO, FECGRA, LOTE, FECHAVCTO) " & _
+                "VALUES (@CODPRODUCTO, " & codigo_de_Inventario & ", @CANTIDAD," & _
+                "@COSTOPP,@COSTOULTIMO,GETDATE(), @LOTE,'" & fecha_vencimiento & "') "
+            Else
+                sql = "INSERT INTO INVENTARIODETALLE(CODPRODUCTO, CODINVENTARIO, CANTIDAD, " & _
+               "COSTOPP, COSTOULTIMO, FECGRA) " & _
+               "VALUES (@CODPRODUCTO, " & codigo_de_Inventario & ", @CANTIDAD," & _
+               "@COSTOPP,@COSTOULTIMO,GETDATE()) "
+            End If
+
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
+        Next n
+    End Sub
+
+    ''' <summary>
     ''' Removes a count and its lines in one transaction; returns True on commit and False
     ''' otherwise. Serial stock rows are kept, including ones this count inserted, and only lose
     ''' their link to it.
@@ -364,7 +373,63 @@ Public Class Inventario
         ByVal codigo_sucursal As Integer, ByVal codigo_comprobante As Integer, _
         ByVal numero_Inventario As String, ByVal fecha_Inventario As Date, ByVal cotizacion1 As String, ByVal cotizacion2 As String, _
         ByVal codconcepto As Integer, ByVal tipoInventario As Integer, ByVal totalcosto As String, ByVal detalles As DataTable) As Boolean
+        ser.Abrir(sqlc)
+        myTrans = sqlc.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarInventario")
+        cmd.Connection = sqlc
+        cmd.Transaction = myTrans
+        Try
+            ' The header takes the new values and its lines are replaced by those of detalles;
+            ' its serials are kept. codconcepto has no column and is not used.
+            sql = "UPDATE INVENTARIO SET CODMONEDA = @CODMONEDA, CODUSUARIO = @CODUSUARIO, CODSUCURSAL = @CODSUCURSAL, " & _
+                  "CODCOMPROBANTE = @CODCOMPROBANTE, NUMINVENTARIO = @NUMERO, FECHAINVENTARIO = @FECHA, COTIZACION1 = @COTIZACION1, " & _
+                  "COTIZACION2 = @COTIZACION2, TIPOINVENTARIO = @TIPOINVENTARIO " & _
+                  "WHERE CODINVENTARIO = @CODINVENTARIO AND CODEMPRESA = @CODEMPRESA " & _
+                  "DELETE FROM INVENTARIODETALLE WHERE CODINVENTARIO = @CODINVENTARIO "
+            cmd.Parameters.Clear()
+            cmd.Parameters.AddWithValue("@CODMONEDA", codigo_moneda)
+            cmd.Parameters.AddWithValue("@CODUSUARIO", codigo_usuario)
+            cmd.Parameters.AddWithValue("@CODSUCURSAL", codigo_sucursal)
+            cmd.Parameters.AddWithValue("@CODCOMPROBANTE", codigo_comprobante)
+            cmd.Parameters.AddWithValue("@NUMERO", If(numero_Inventario, ""))
+            cmd.Parameters.AddWithValue("@FECHA", fecha_Inventario)
+            cmd.Parameters.AddWithValue("@COTIZACION1", If(cotizacion1, ""))
+            cmd.Parameters.AddWithValue("@COTIZACION2", If(cotizacion2, ""))
+            cmd.Parameters.AddWithValue("@TIPOINVENTARIO", tipoInventario)
+            cmd.Parameters.AddWithValue("@CODINVENTARIO", cod_Inventario)
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codigo_empresa)
+            cmd.CommandText = sql
+            cmd.ExecuteNonQuery()
 
+            InsertarLineas(cod_Inventario, detalles, codigo_empresa)
+
+            cmd.Parameters.Clear()
+            Dim inv As String
+            If tipoInventario = 1 Then
+                inv = "INVENTARIO GENERAL"
+            Else
+                inv = "INVENTARIO PARCIAL"
+            End If
+            auditoria.InsertarMovimiento("Inventario", funcion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codigo_sucursal, codigo_empresa), _
+                        funcion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codigo_comprobante, codigo_empresa) & "  - MODIFICAR DE INVENTARIO " & inv & " ", _
+                        numero_Inventario, funcion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codigo_moneda, codigo_empresa), cotizacion1, cotizacion2, fecha_Inventario.ToShortDateString, Now.ToShortDateString, _
+                        "MODIFICAR INVENTARIO ", totalcosto, detalles.Rows.Count, 0, 1, 0, codigo_usuario, codigo_empresa, cmd)
+
+            myTrans.Commit()
+            Modificar = True
+        Catch ex As Exception
+            Try
+                myTrans.Rollback("ModificarInventario")
+            Catch ex2 As SqlException
+                If myTrans.Connection IsNot Nothing Then
+                    Modificar = False
+                    Exit Function
+                End If
+            End Try
+            Modificar = False
+        Finally
+            sqlc.Close()
+            ser.Cerrar(sqlc)
+        End Try
     End Function
 
     ''' <summary>

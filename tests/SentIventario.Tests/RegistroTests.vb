@@ -72,4 +72,21 @@ Public Class RegistroTests
         Assert.Equal(DBNull.Value, Valor("SELECT CODINVENTARIO FROM EQUIPOSSTOCK WHERE ESN = 'ESN-1'"))
         Assert.Equal(1D, CDec(Valor("SELECT COUNT(*) FROM AUDITORIA WHERE ELIMINAR = 1")))
     End Sub
+    <Fact>
+    Public Sub Modificar_cambia_cabecera_y_lineas_y_conserva_los_seriales()
+        BaseDatos.Preparar(Empresa)
+        Dim codigo = Registrar(1, Lineas({10, "3", "100", "110", "15/02/2028", "L1"}, {11, "2", "0", "900", DBNull.Value, DBNull.Value}),
+            Tabla("CodProducto,ESN", {11, "ESN-1"}))
+        Dim inv As New Inventario
+
+        Assert.True(inv.Modificar(codigo, 1, 3, 1, 1, 5, "42", New Date(2026, 12, 20), "1", "7400", 0, 1, "4500",
+            Lineas({11, "1.005,5", "0", "900", DBNull.Value, DBNull.Value}, {12, "4", "5", "5", DBNull.Value, DBNull.Value})))
+        Dim cabecera = inv.DsRecorrerDescripcion(codigo).Rows(0)
+        Assert.Equal("20/12/2026", cabecera("FECHAINVENTARIO"))
+        Assert.Equal(7400D, CDec(cabecera("COTIZACION2")))
+        Dim leidas = BaseDatos.Leer("SELECT CODPRODUCTO, CANTIDAD FROM INVENTARIODETALLE ORDER BY CODPRODUCTO")
+        Assert.Equal({"11 1005.5", "12 4"}, leidas.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0)).ToString & " " & CDec(r(1)).ToString("0.###", CultureInfo.InvariantCulture)))
+        Assert.Equal({"ESN-1"}, inv.CargarDsn(codigo).Rows.Cast(Of DataRow).Select(Function(r) r("ESN")))
+        Assert.Equal("4500", Valor("SELECT MONTO FROM AUDITORIA WHERE MODIFICAR = 1"))
+    End Sub
 End Class
