@@ -369,6 +369,10 @@ Public Class Inventario
         End Try
     End Function
 
+    ''' <summary>
+    ''' Updates a count's header and replaces its product lines in one transaction; returns True
+    ''' on commit and False otherwise. Its serial rows are kept.
+    ''' </summary>
     Public Function Modificar(ByVal cod_Inventario As Long, ByVal codigo_moneda As Long, ByVal codigo_usuario As Long, ByVal codigo_empresa As Long, _
         ByVal codigo_sucursal As Integer, ByVal codigo_comprobante As Integer, _
         ByVal numero_Inventario As String, ByVal fecha_Inventario As Date, ByVal cotizacion1 As String, ByVal cotizacion2 As String, _
