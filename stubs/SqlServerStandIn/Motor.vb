@@ -15,6 +15,7 @@ Public Class Tipo
     Public Clase As Char
     Public Escala As Integer = -1
     Public Entero As Boolean
+    Public Exacto As Boolean
     Public Largo As Integer
     Public SoloFecha As Boolean
 End Class
@@ -605,7 +606,7 @@ Public Class Lote
         Next
         Select Case d.SqlDataTypeOption.ToString
             Case "Numeric", "Decimal"
-                Return New Tipo With {.Clase = "N"c, .Escala = If(p.Count > 1, CInt(p(1)), 0)}
+                Return New Tipo With {.Clase = "N"c, .Escala = If(p.Count > 1, CInt(p(1)), 0), .Exacto = True}
             Case "Int", "TinyInt", "SmallInt", "BigInt", "Bit"
                 Return New Tipo With {.Clase = "N"c, .Escala = 0, .Entero = True}
             Case "Money", "SmallMoney"
@@ -629,6 +630,7 @@ Public Class Lote
         If v Is Nothing OrElse t Is Nothing Then Return v
         Select Case t.Clase
             Case "N"c
+                If t.Exacto AndAlso TypeOf v Is String AndAlso CStr(v).Trim = "" Then Throw New ErrorSql("Error converting data type nvarchar to numeric.")
                 Dim d = Numero(v)
                 If t.Entero Then Return Decimal.Truncate(d)
                 If t.Escala >= 0 Then Return Math.Round(d, t.Escala, MidpointRounding.AwayFromZero)
@@ -666,6 +668,7 @@ Public Class Lote
     Public Shared Function Fecha(ByVal v As Object) As Date
         If TypeOf v Is Date Then Return CDate(v)
         If TypeOf v Is Decimal Then Return New Date(1900, 1, 1).AddDays(CDbl(v))
+        If CStr(v).Trim = "" Then Return New Date(1900, 1, 1)
         Dim d As Date
         If Date.TryParseExact(CStr(v).Trim, Formatos, Inv, Globalization.DateTimeStyles.None, d) Then Return d
         Throw New ErrorSql("Conversion failed when converting date and/or time from character string: '" & CStr(v) & "'.")

@@ -20,4 +20,11 @@ Public Class MigracionTests
         Dim lineas = BaseDatos.Leer("SELECT CODPRODUCTO, CANTIDAD, COSTOPP, COSTOULTIMO FROM INVENTARIODETALLE WHERE CODINVENTARIO = 7 ORDER BY CODPRODUCTO")
         Assert.Equal({"10 0 100 0", "11 1.234 100 110"}, lineas.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray.Select(Function(v) CDec(v).ToString("0.###", CultureInfo.InvariantCulture)))))
     End Sub
+
+    <Fact>
+    Public Sub InsertarMigra_sin_empresa_no_graba_nada()
+        BaseDatos.Preparar(RegistroTests.Empresa)
+        Assert.Equal(0, New Inventario().InsertarMigra(3, "", 1, 5))
+        Assert.Equal(0, BaseDatos.Leer("SELECT CODINVENTARIO FROM INVENTARIO").Rows.Count + BaseDatos.Leer("SELECT NUMERO FROM AUDITORIA").Rows.Count)
+    End Sub
 End Class
