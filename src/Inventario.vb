@@ -52,17 +52,18 @@ Public Class Inventario
         Try
             sql = ""
             ' The new header code is the highest existing code plus 1. The number starts at
-            ' DETPC.ULTIMO + 1 for this company, branch, machine IP and voucher type. It then
-            ' climbs past numbers already used by any count of this voucher type, in any
-            ' branch: with ULTIMO 41 and counts 42 and 43 present, 44 is used and written back
-            ' to DETPC. The SELECT at the end is what the reader below reads.
+            ' DETPC.ULTIMO + 1 for this company, branch, machine IP and voucher type, or at 1
+            ' when there is no such row. It then climbs past numbers already used by any count
+            ' of this voucher type, in any branch: with ULTIMO 41 and counts 42 and 43 present,
+            ' 44 is used and written back to DETPC, if the row is there. The SELECT at the end
+            ' is what the reader below reads.
             sql = "DECLARE @EXISTE NUMERIC(18), @CONDICION INTEGER, @NUMEROCOMPROBANTE NUMERIC(18), " & _
                     "@NUMORDEN INTEGER, @CODIGO AS NUMERIC(18) " & _
                     "SET @CODIGO = (SELECT ISNULL(MAX(CODINVENTARIO), 0) + 1 FROM INVENTARIO) " & _
                     "SET  @CONDICION = 10 " & _
-                    "SET @NUMORDEN = (SELECT ISNULL(D.ULTIMO+1,1) AS ULTIMO " & _
+                    "SET @NUMORDEN = ISNULL((SELECT ISNULL(D.ULTIMO+1,1) AS ULTIMO " & _
                     "FROM DETPC D WHERE D.CODEMPRESA = " & codigo_empresa & " AND D.CODSUCURSAL = " & codigo_sucursal & _
-                    " AND D.IP = @IP AND D.CODCOMPROBANTE = " & codigo_comprobante & ") " & _
+                    " AND D.IP = @IP AND D.CODCOMPROBANTE = " & codigo_comprobante & "), 1) " & _
                     "WHILE @CONDICION = 10 " & _
                     "BEGIN " & _
                     "   SELECT @EXISTE=ISNULL(MAX(CODINVENTARIO),0) FROM INVENTARIO " & _
@@ -586,6 +587,8 @@ Public Class Inventario
             da = New SqlDataAdapter(cmd)
             da.Fill(table)
         Catch ex As Exception
+        Finally
+            ser.Cerrar(sqlc)
         End Try
         Return table
     End Function
@@ -721,7 +724,7 @@ Public Class Inventario
                "   FROM INVENTARIO I INNER JOIN INVENTARIODETALLE ID " & ControlChars.NewLine & _
                "   ON I.CODINVENTARIO = ID.CODINVENTARIO " & ControlChars.NewLine & _
                "   INNER JOIN PRODUCTOS P ON ID.CODPRODUCTO = P.CODPRODUCTO " & ControlChars.NewLine & _
-               "   LEFT OUTER JOIN PRODUCTOSUCURSAL PS ON P.CODPRODUCTO = PS.CODPRODUCTO " & ControlChars.NewLine & _
+               "   LEFT OUTER JOIN PRODUCTOSUCURSAL PS ON P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = @CODSUCURSAL " & ControlChars.NewLine & _
                "   WHERE I.ESTADO <> 1 " & ControlChars.NewLine & _
                "   AND I.TIPOINVENTARIO = @TIPOINVENTARIO AND I.CODSUCURSAL = @CODSUCURSAL " & ControlChars.NewLine & _
                "   AND I.CODEMPRESA =  @CODEMPRESA " & ControlChars.NewLine & _
@@ -974,7 +977,7 @@ Public Class Inventario
                "   FROM INVENTARIO I INNER JOIN INVENTARIODETALLE ID " & ControlChars.NewLine & _
                "   ON I.CODINVENTARIO = ID.CODINVENTARIO " & ControlChars.NewLine & _
                "   INNER JOIN PRODUCTOS P ON ID.CODPRODUCTO = P.CODPRODUCTO " & ControlChars.NewLine & _
-               "   LEFT OUTER JOIN PRODUCTOSUCURSAL PS ON P.CODPRODUCTO = PS.CODPRODUCTO " & ControlChars.NewLine & _
+               "   LEFT OUTER JOIN PRODUCTOSUCURSAL PS ON P.CODPRODUCTO = PS.CODPRODUCTO AND PS.CODSUCURSAL = @CODSUCURSAL " & ControlChars.NewLine & _
                "   WHERE I.ESTADO <> 1 " & ControlChars.NewLine & _
                "   AND I.TIPOINVENTARIO = @TIPOINVENTARIO AND I.CODSUCURSAL = @CODSUCURSAL " & ControlChars.NewLine & _
                "   AND I.CODEMPRESA =  @CODEMPRESA " & ControlChars.NewLine & _
@@ -1089,6 +1092,9 @@ Public Class Inventario
                    " FETCH NEXT FROM CURSOR_PESOCA_2 INTO @CODINVENTARIO, @CODPRODUCTO, @CANTIDAD, @LOTE, @FECHAVCTO " & ControlChars.NewLine & _
                    " WHILE @@FETCH_STATUS = 0 " & ControlChars.NewLine & _
                    " BEGIN " & ControlChars.NewLine & _
+                   "   SET @MANEJAVENC = (SELECT ISNULL(MANEJAVENC, 0) FROM PRODUCTOS WHERE CODPRODUCTO = @CODPRODUCTO)" & ControlChars.NewLine & _
+                   "   IF @MANEJAVENC = 1 " & ControlChars.NewLine & _
+                   "   BEGIN " & ControlChars.NewLine & _
                    "   IF NOT EXISTS(SELECT CODPRODUCTO FROM PRODUCTOSUCURSALVENCIMIENTO " & ControlChars.NewLine & _
                    "   WHERE CODPRODUCTO = @CODPRODUCTO AND CODSUCURSAL = @CODSUCURSAL AND LOTE = @LOTE AND FECHAVCTO = @FECHAVCTO) " & ControlChars.NewLine & _
                    "   BEGIN " & ControlChars.NewLine & _
@@ -1114,6 +1120,7 @@ Public Class Inventario
                    "           WHERE CODSUCURSAL = @CODSUCURSAL AND CODPRODUCTO = @CODPRODUCTO " & ControlChars.NewLine & _
                    "           AND LOTE = @LOTE AND FECHAVCTO = @FECHAVCTO " & ControlChars.NewLine & _
                    "       END " & ControlChars.NewLine & _
+                   "   END " & ControlChars.NewLine & _
                    "   END " & ControlChars.NewLine & _
                    "   FETCH NEXT FROM CURSOR_PESOCA_2 INTO @CODINVENTARIO, @CODPRODUCTO,@CANTIDAD, @LOTE, @FECHAVCTO " & ControlChars.NewLine & _
                    " END " & ControlChars.NewLine & _

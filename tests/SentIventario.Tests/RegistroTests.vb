@@ -57,6 +57,11 @@ Public Class RegistroTests
         Next
         Assert.Equal(3D, CDec(Valor("SELECT COUNT(*) FROM INVENTARIOSUBDETALLE WHERE CODINVENTARIO = 3")))
         Assert.Equal("1 2 CASA CENTRAL", Valor("SELECT CAST(COUNT(*) AS VARCHAR(5)) + ' ' + CAST(MAX(CANTIDADITEMS) AS VARCHAR(5)) + ' ' + MAX(SUCURSAL) FROM AUDITORIA WHERE INSERTAR = 1"))
+
+        ' A machine with no numbering row in DETPC yet starts at number 1.
+        Assert.Equal(4L, New Inventario().Insertar(1, 3, 1, 1, 5, "", "10/12/2026", "0", "1", "7300", 1, Lineas(), "127.0.0.2",
+            Tabla("CodProducto,ESN"), Tabla("CodProducto,NUMSIMCARD"), Tabla("CodProducto,NUMTPY")))
+        Assert.Equal("1", Valor("SELECT NUMINVENTARIO FROM INVENTARIO WHERE CODINVENTARIO = 4"))
     End Sub
 
     <Fact>
