@@ -127,10 +127,10 @@ Public Class Inventario
                       "     SET @CODIGO = (SELECT ISNULL((MAX(CODEQUIPO)),0) + 1 FROM EQUIPOSSTOCK ) " & _
                       "     INSERT INTO EQUIPOSSTOCK(CODEQUIPO,CODPRODUCTO,ESN,CODSUCURSAL," & _
                       "     CODCOMPRA,CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,CODINVENTARIO,ESTADO,FECHAULTIMOMOV)" & _
-                      "     VALUES(@CODIGO,@CODPRODUCTO,@ESN," & "" & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
+                      "     VALUES(@CODIGO,@CODPRODUCTO,@ESN," & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
                       "END " & _
                       "INSERT INTO INVENTARIOSUBDETALLE(CODPRODUCTO,CODINVENTARIO,CODSUBDETALLE,CODTPY,CODEQUIPO,CODSIMCARD,FECGRA)" & _
-                      " VALUES(@CODPRODUCTO," & codigo_de_Inventario & "," & "" & "@COD,NULL,@CODIGO,NULL,GETDATE())" & ControlChars.NewLine
+                      " VALUES(@CODPRODUCTO," & codigo_de_Inventario & ",@COD,NULL,@CODIGO,NULL,GETDATE())" & ControlChars.NewLine
                 ' Parameters are cleared per row because the batch reuses the same two names
                 ' on each pass.
                 cmd.Parameters.Clear()
@@ -157,10 +157,10 @@ Public Class Inventario
                       "     SET @CODIGO = (SELECT ISNULL((MAX(CODSIMCARD)),0) + 1 FROM SIMCCARDSTOCK ) " & _
                       "     INSERT INTO SIMCCARDSTOCK(CODSIMCARD,CODPRODUCTO,NUMSINCARD,CODSUCURSAL," & _
                       "     CODCOMPRA,CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,CODINVENTARIO,ESTADO,FECHAULTIMOMOV) " & _
-                      "     VALUES(@CODIGO,@CODPRODUCTO,@NUMSIMCARD," & "" & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
+                      "     VALUES(@CODIGO,@CODPRODUCTO,@NUMSIMCARD," & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
                       "END " & _
                       " INSERT INTO INVENTARIOSUBDETALLE(CODINVENTARIO,CODPRODUCTO,CODSUBDETALLE,CODTPY,CODEQUIPO,CODSIMCARD,FECGRA)" & _
-                      " VALUES(" & codigo_de_Inventario & ",@CODPRODUCTO" & "" & ",@COD,NULL,NULL,@CODIGO,GETDATE())" & ControlChars.NewLine
+                      " VALUES(" & codigo_de_Inventario & ",@CODPRODUCTO,@COD,NULL,NULL,@CODIGO,GETDATE())" & ControlChars.NewLine
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@NUMSIMCARD", detSimcard.Rows(n).Item("NUMSIMCARD").ToString)
                 cmd.Parameters.AddWithValue("@CODPRODUCTO", detSimcard.Rows(n).Item("CodProducto"))
@@ -185,10 +185,10 @@ Public Class Inventario
                       "     SET @CODIGO = (SELECT ISNULL((MAX(CODTPY)),0) + 1 FROM TPYSTOCK ) " & _
                       "     INSERT INTO TPYSTOCK(CODTPY,CODPRODUCTO,NUMPTY,CODSUCURSAL," & _
                       "     CODCOMPRA,CODVENTA,CODDEVOLUCION,CODAJUSTE,CODTRANSFERENCIA,CODINVENTARIO,ESTADO,FECHAULTIMOMOV) " & _
-                      "     VALUES(@CODIGO,@CODPRODUCTO,@NUMTPY," & "" & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
+                      "     VALUES(@CODIGO,@CODPRODUCTO,@NUMTPY," & codigo_sucursal & ",NULL,NULL,NULL,NULL,NULL," & codigo_de_Inventario & ",5,GETDATE()) " & _
                       "END " & _
                       " INSERT INTO INVENTARIOSUBDETALLE(CODINVENTARIO,CODPRODUCTO,CODSUBDETALLE,CODTPY,CODEQUIPO,CODSIMCARD,FECGRA)" & _
-                      " VALUES(" & codigo_de_Inventario & ",@CODPRODUCTO" & "" & ",@COD,@CODIGO,NULL,NULL,GETDATE())" & ControlChars.NewLine
+                      " VALUES(" & codigo_de_Inventario & ",@CODPRODUCTO,@COD,@CODIGO,NULL,NULL,GETDATE())" & ControlChars.NewLine
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@NUMTPY", detTarjeta.Rows(n).Item("NUMTPY").ToString)
                 cmd.Parameters.AddWithValue("@CODPRODUCTO", detTarjeta.Rows(n).Item("CodProducto"))
