@@ -1,4 +1,4 @@
-''' <summary>Jobs 8 and 9: closing the general and the partial counts of a branch.</summary>
+''' <summary>Closing the general and the partial counts of a branch.</summary>
 <Collection("BaseDatos")>
 Public Class CierreTests
     Private Const Stock = "INSERT INTO PRODUCTOS(CODPRODUCTO, CODEMPRESA, DESPRODUCTO, MANEJAVENC, PRODUCTOACTIVO) VALUES (14, 1, 'FUNDA', 0, 1) " &

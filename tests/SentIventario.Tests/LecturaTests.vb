@@ -1,4 +1,4 @@
-''' <summary>Jobs 4 to 7: browsing counts, their lines and serials, and a product's data.</summary>
+''' <summary>Browsing counts, their lines and serials, and a product's data.</summary>
 <Collection("BaseDatos")>
 Public Class LecturaTests
     Private Const Comunes = "INSERT INTO MONEDA VALUES (1, 1, 'GS  ', 'GUARANIES  ') " &

@@ -1,4 +1,4 @@
-''' <summary>Job 10: migrating a count, a blank header and then its lines.</summary>
+''' <summary>Migrating a count, a blank header and then its lines.</summary>
 <Collection("BaseDatos")>
 Public Class MigracionTests
     <Fact>

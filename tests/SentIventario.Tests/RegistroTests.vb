@@ -1,4 +1,4 @@
-''' <summary>Jobs 1 and 2: recording a count and deleting it.</summary>
+''' <summary>Recording a count and deleting it.</summary>
 <Collection("BaseDatos")>
 Public Class RegistroTests
     Public Const Empresa = "INSERT INTO MONEDA VALUES (1, 1, 'GS', 'GUARANIES') " &
